@@ -544,6 +544,11 @@ Public Class GoldAPI2
                     terminated = True
 
                 Case ParseMessage.SyntaxError, ParseMessage.IntellisenseError
+                    ' An end of input that no rule takes stops the loop too, as in a comment.
+                    If _parser.TokenSymbol.Name.ToLower = "eof" Then
+                        errlst.Add("Unexpected EOF")
+                        terminated = True
+                    End If
                     ResetSyntaxError()
 
                 Case ParseMessage.InternalError
