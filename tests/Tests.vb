@@ -141,12 +141,13 @@ namespace Acme.Tools
 
     <Fact>
     Public Sub IsInBlockFollowsBeginAndEnd()
-        Dim blocks As New ArrayList({New SourceBlock("Class", "A", "", 10, 20, 30, 40)})
-        Assert.False(GoldAPI2.IsInBlock(10, blocks, Nothing))
-        Assert.True(GoldAPI2.IsInBlock(11, blocks, Nothing))
-        Assert.True(GoldAPI2.IsInBlock(40, blocks, Nothing))
-        Assert.False(GoldAPI2.IsInBlock(41, blocks, Nothing))
-        Assert.False(GoldAPI2.IsInBlock(20, blocks, New ArrayList({"Class"})))
+        Assert.Equal("|Class A (0 - 8) (8 - 18)", Parse(GoldAPI2.Language.VB, "Class A" & vbLf & "End Class" & vbLf))
+        Dim blocks As ArrayList = GoldAPI2.ParseResult
+        Assert.False(GoldAPI2.IsInBlock(0, blocks, Nothing))
+        Assert.True(GoldAPI2.IsInBlock(1, blocks, Nothing))
+        Assert.True(GoldAPI2.IsInBlock(18, blocks, New ArrayList({"Region"})))
+        Assert.False(GoldAPI2.IsInBlock(19, blocks, Nothing))
+        Assert.False(GoldAPI2.IsInBlock(1, blocks, New ArrayList({"Class"})))
     End Sub
 
     <Fact>
