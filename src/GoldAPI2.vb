@@ -149,7 +149,7 @@ Public Class ParseControl
                 If tok Is Nothing Then Return 0
                 Return tok.Start
             End If
-            Dim tok2 As XToken = Me.TerminalAtEnd(tokenlist, -_b1)
+            Dim tok2 As XToken = TerminalAtEnd(tokenlist, -_b1)
             If tok2 Is Nothing Then Return 0
             Return tok2.Start + tok2.Length
         End Get
@@ -169,7 +169,7 @@ Public Class ParseControl
                 If tok Is Nothing Then Return 0
                 Return tok.Start
             End If
-            Dim tok2 As XToken = Me.TerminalAtEnd(tokenlist, -_b2)
+            Dim tok2 As XToken = TerminalAtEnd(tokenlist, -_b2)
             If tok2 Is Nothing Then Return 0
             Return tok2.Start + tok2.Length
         End Get
@@ -188,7 +188,7 @@ Public Class ParseControl
                 If tok Is Nothing Then Return 0
                 Return tok.Start
             End If
-            Dim tok2 As XToken = Me.TerminalAtEnd(tokenlist, -_e1)
+            Dim tok2 As XToken = TerminalAtEnd(tokenlist, -_e1)
             If tok2 Is Nothing Then Return 0
             Return tok2.Start + tok2.Length
         End Get
@@ -208,7 +208,7 @@ Public Class ParseControl
                 If tok Is Nothing Then Return 0
                 Return tok.Start
             End If
-            Dim tok2 As XToken = Me.TerminalAtEnd(tokenlist, -_e2)
+            Dim tok2 As XToken = TerminalAtEnd(tokenlist, -_e2)
             If tok2 Is Nothing Then Return 0
             Return tok2.Start + tok2.Length
         End Get
@@ -230,7 +230,7 @@ Public Class ParseControl
             If _item > 0 Then
                 tok = Me.TerminalAtStart(tokenlist, _item)
             Else
-                tok = Me.TerminalAtEnd(tokenlist, -_item)
+                tok = TerminalAtEnd(tokenlist, -_item)
             End If
             If tok Is Nothing Then Return ""
             Dim msg As String = xcontents.Substring(tok.Start, tok.Length)
@@ -255,7 +255,7 @@ Public Class ParseControl
             If _param > 0 Then
                 tok = Me.TerminalAtStart(tokenlist, _param)
             Else
-                tok = Me.TerminalAtEnd(tokenlist, -_param)
+                tok = TerminalAtEnd(tokenlist, -_param)
             End If
             If tok Is Nothing Then Return ""
             Dim msg As String = xcontents.Substring(tok.Start, tok.Length)
