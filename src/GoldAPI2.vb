@@ -473,8 +473,6 @@ Public Class GoldAPI2
         TraceList = New ArrayList
         Dim terminated As Boolean
         Dim errorhit As Boolean
-        Dim pos As Int32
-        Dim lastpos As Int32
         Dim rslt As Global.GoldParser.ParseMessage
         Dim errlst As New ArrayList
         _result = New ArrayList
@@ -486,7 +484,6 @@ Public Class GoldAPI2
             errlst.Add("Could not create parser")
             Return errlst
         End If
-        Dim lastoffset As Int32
         ' The test region goes after the content, so every reported offset stays valid for the
         ' caller's original string.
         Dim newcontents As String = contents & _terminationtest
@@ -496,8 +493,6 @@ Public Class GoldAPI2
 
         terminated = False
         errorhit = False
-        lastpos = 0
-        lastoffset = -1
 
         Do While Not terminated And Not errorhit
             Try
@@ -510,7 +505,6 @@ Public Class GoldAPI2
                 report.Close()
                 Return errlst
             End Try
-            pos = _parser.TokenCharPosition
             Select Case rslt
                 Case ParseMessage.CommentError
                     ' Only an end of input met inside a comment stops the loop. Other comment
@@ -523,7 +517,6 @@ Public Class GoldAPI2
 
                 Case ParseMessage.Reduction
                     Dim rule As Global.GoldParser.Rule = _parser.ReductionRule
-                    Dim ruleLen As System.Int64 = rule.Count
                     Dim bnfName As String = rule.Name
                     Select Case bnfName
                         Case "<Region>", "<NameSpace>", "<Class>", "<Method>"

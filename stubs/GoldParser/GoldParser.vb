@@ -24,7 +24,7 @@ Public Class Rule
     Public Name As String
     Friend Head As Integer
     Friend Syms() As Integer
-    Public ReadOnly Property Count() As Integer
+    Friend ReadOnly Property Count() As Integer
         Get
             Return Syms.Length
         End Get
@@ -233,7 +233,7 @@ Public Class Parser
             Return _tok.Symbol
         End Get
     End Property
-    Public ReadOnly Property TokenCharPosition() As Integer
+    Private ReadOnly Property TokenCharPosition() As Integer
         Get
             Return If(_tok Is Nothing, 0, _tok.Start)
         End Get
