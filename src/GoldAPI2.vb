@@ -93,8 +93,8 @@ Public Class SourceBlock
         If Not Me.ParentName Is Nothing AndAlso Not Me.ParentName = "" Then
             msg = msg & " [" & Me.ParentName & "]"
         End If
-        msg = msg & " (" & CStr(Me.Begin1) & " - " & CStr(Me.Begin2) & ")"
-        msg = msg & " (" & CStr(Me.End1) & " - " & CStr(Me.End2) & ")"
+        msg = msg & " (" & Me.Begin1 & " - " & Me.Begin2 & ")"
+        msg = msg & " (" & Me.End1 & " - " & Me.End2 & ")"
         Return msg
     End Function
 
@@ -300,7 +300,7 @@ End Class
 ''' must therefore not overlap.
 ''' </summary>
 Public Class GoldAPI2
-    Private Shared _whiteSpace() As Char = {CChar(" "), CChar(ControlChars.Tab)}
+    Private Shared _whiteSpace() As Char = {" "c, ControlChars.Tab}
     Private Shared _language As GoldAPI2.Language
     Private Shared LINE_COMMENT As String
     Private Shared _cgtfile As FileInfo
@@ -386,7 +386,7 @@ Public Class GoldAPI2
         Dim fstream As FileStream = Nothing
         Try
             fstream = New FileStream(_cgtfile.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
-            Dim breader As New System.IO.BinaryReader(fstream)
+            Dim breader As New BinaryReader(fstream)
             _grammar = New Global.GoldParser.Grammar(breader)
 
             Select Case _language
@@ -500,8 +500,7 @@ Public Class GoldAPI2
             Catch ex As Exception
                 ' A parser exception ends the call at once, and nothing is written to
                 ' TraceList for it.
-                Dim ln As Int64 = _parser.LineNumber
-                errlst.Add("Parser failed at line " & CStr(ln))
+                errlst.Add("Parser failed at line " & _parser.LineNumber)
                 report.Close()
                 Return errlst
             End Try
@@ -568,7 +567,7 @@ Public Class GoldAPI2
             ' Any errors gathered on the way are then moved to TraceList and not returned.
             If sb.BnfName = "Region" And sb.ItemName = "TerminationTest" Then
                 _result.Remove(sb)
-                AddtoTrace(CStr(errlst.Count) & " errors discarded", errlst)
+                AddtoTrace(errlst.Count & " errors discarded", errlst)
                 'Got a valid result - now add the comments, then return the result
 
                 If Not contents = "" And Not IsNothing(ignore) Then
@@ -584,7 +583,7 @@ Public Class GoldAPI2
         Else
             errlst.Add("Parser has no results")
         End If
-        AddtoTrace(CStr(errlst.Count) & " errors reported", errlst)
+        AddtoTrace(errlst.Count & " errors reported", errlst)
         Return errlst
     End Function
 
