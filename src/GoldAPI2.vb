@@ -11,20 +11,20 @@ Public Class SourceBlock
     Private _bnfname As String
     Private _itemname As String
     Private _parentname As String
-    Private _ptr1 As Int64
-    Private _ptr2 As Int64
-    Private _ptr3 As Int64
-    Private _ptr4 As Int64
+    Private _begin1 As Int64
+    Private _begin2 As Int64
+    Private _end1 As Int64
+    Private _end2 As Int64
 
     Public Sub New(ByVal rname As String, ByVal iname As String, ByVal pname As String, _
             ByVal p1 As Int64, ByVal p2 As Int64, ByVal p3 As Int64, ByVal p4 As Int64)
         _bnfname = rname
         _itemname = iname
         _parentname = pname
-        _ptr1 = p1
-        _ptr2 = p2
-        _ptr3 = p3
-        _ptr4 = p4
+        _begin1 = p1
+        _begin2 = p2
+        _end1 = p3
+        _end2 = p4
     End Sub
 
     ''' <summary>
@@ -61,22 +61,22 @@ Public Class SourceBlock
 
     Public ReadOnly Property Begin1() As Int64
         Get
-            Return _ptr1
+            Return _begin1
         End Get
     End Property
     Public ReadOnly Property Begin2() As Int64
         Get
-            Return _ptr2
+            Return _begin2
         End Get
     End Property
     Public ReadOnly Property End1() As Int64
         Get
-            Return _ptr3
+            Return _end1
         End Get
     End Property
     Public ReadOnly Property End2() As Int64
         Get
-            Return _ptr4
+            Return _end2
         End Get
     End Property
 
@@ -487,8 +487,8 @@ Public Class GoldAPI2
         ' The test region goes after the content, so every reported offset stays valid for the
         ' caller's original string.
         Dim newcontents As String = contents & _terminationtest
-        Dim report As StringReader = New StringReader(newcontents)
-        _parser = New Global.GoldParser.Parser(report, _grammar)
+        Dim reader As StringReader = New StringReader(newcontents)
+        _parser = New Global.GoldParser.Parser(reader, _grammar)
         _parser.TrimReductions = trimflg
 
         terminated = False
@@ -501,7 +501,7 @@ Public Class GoldAPI2
                 ' A parser exception ends the call at once, and nothing is written to
                 ' TraceList for it.
                 errlst.Add("Parser failed at line " & _parser.LineNumber)
-                report.Close()
+                reader.Close()
                 Return errlst
             End Try
             Select Case rslt
@@ -521,15 +521,15 @@ Public Class GoldAPI2
                         Case "<Region>", "<NameSpace>", "<Class>", "<Method>"
                             bnfName = bnfName.Substring(1, bnfName.Length - 2)
                             Dim loc As ParseControl = CType(_parseLocations(bnfName), ParseControl)
-                            Dim tkens As ArrayList = _parser.GetReductionTokens
-                            Dim ptr1 As Int64 = loc.Begin1(tkens)
-                            Dim oname As String = loc.ItemName(tkens, newcontents)
+                            Dim tokens As ArrayList = _parser.GetReductionTokens
+                            Dim begin1 As Int64 = loc.Begin1(tokens)
+                            Dim oname As String = loc.ItemName(tokens, newcontents)
                             Dim parent As String = ""
-                            Dim ptr2 As Int64 = loc.Begin2(tkens)
-                            Dim ptr3 As Int64 = loc.End1(tkens)
-                            Dim ptr4 As Int64 = loc.End2(tkens)
+                            Dim begin2 As Int64 = loc.Begin2(tokens)
+                            Dim end1 As Int64 = loc.End1(tokens)
+                            Dim end2 As Int64 = loc.End2(tokens)
 
-                            Dim sb As SourceBlock = New SourceBlock(bnfName, oname, parent, ptr1, ptr2, ptr3, ptr4)
+                            Dim sb As SourceBlock = New SourceBlock(bnfName, oname, parent, begin1, begin2, end1, end2)
                             _result.Add(sb)
                     End Select
                 Case ParseMessage.Accept
@@ -560,7 +560,7 @@ Public Class GoldAPI2
             End Select
 
         Loop
-        report.Close()
+        reader.Close()
         If _result.Count > 0 Then
             Dim sb As SourceBlock = CType(_result(_result.Count - 1), SourceBlock)
             ' Success is decided only by the TerminationTest region being the last reduction.
@@ -666,9 +666,9 @@ Public Class GoldAPI2
     Private Shared Sub AddtoTrace(ByVal msg As String, ByVal errlst As ArrayList)
         If errlst.Count > 0 Then
             Dim sb As New System.Text.StringBuilder(msg)
-            Dim bnfReport As String
-            For Each bnfReport In errlst
-                sb.Append(ControlChars.CrLf & bnfReport)
+            Dim errmsg As String
+            For Each errmsg In errlst
+                sb.Append(ControlChars.CrLf & errmsg)
             Next
             TraceList.Add(sb.ToString)
         End If
