@@ -24,11 +24,6 @@ Public Class Rule
     Public Name As String
     Friend Head As Integer
     Friend Syms() As Integer
-    Friend ReadOnly Property Count() As Integer
-        Get
-            Return Syms.Length
-        End Get
-    End Property
 End Class
 
 ''' <summary>One token of the parse tree: a terminal (Tokens is Nothing) or a reduced rule.</summary>
@@ -206,7 +201,7 @@ Public Class Parser
                 Case 2
                     Dim rl As Rule = _g.Rules(act(1))
                     Dim head As Symbol = _g.Symbols(rl.Head)
-                    Dim n As Integer = rl.Count
+                    Dim n As Integer = rl.Syms.Length
                     Dim nt As XToken
                     Dim trim As Boolean = TrimReductions AndAlso n = 1 AndAlso _g.Symbols(rl.Syms(0)).Kind = 0
                     If trim Then
@@ -233,16 +228,11 @@ Public Class Parser
             Return _tok.Symbol
         End Get
     End Property
-    Private ReadOnly Property TokenCharPosition() As Integer
-        Get
-            Return If(_tok Is Nothing, 0, _tok.Start)
-        End Get
-    End Property
     ''' <summary>The 1-based line of the current token; CR LF, LF and CR each end a line.</summary>
     Public ReadOnly Property LineNumber() As Integer
         Get
             Dim ln As Integer = 1
-            For i As Integer = 0 To TokenCharPosition - 1
+            For i As Integer = 0 To If(_tok Is Nothing, 0, _tok.Start) - 1
                 If _text(i) = vbLf OrElse (_text(i) = vbCr AndAlso (i + 1 >= _text.Length OrElse _text(i + 1) <> vbLf)) Then ln += 1
             Next
             Return ln
